@@ -1,0 +1,49 @@
+Partial Class Arb_Editor_Main
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents USBRadio As System.Windows.Forms.RadioButton
+    Friend WithEvents DeviceSelBox As System.Windows.Forms.GroupBox
+    Friend WithEvents SG4212Radio As System.Windows.Forms.RadioButton
+    Friend WithEvents SG4208Radio As System.Windows.Forms.RadioButton
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents VisaResource As System.Windows.Forms.TextBox
+    Friend WithEvents ConnectToSG As System.Windows.Forms.Button
+    Friend WithEvents MemoryopCheck As System.Windows.Forms.CheckBox
+    Friend WithEvents WaveArith As System.Windows.Forms.Button
+    Friend WithEvents LongDataDL As System.Windows.Forms.Button
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents SaveRecallBox As System.Windows.Forms.GroupBox
+    Friend WithEvents RecallData As System.Windows.Forms.Button
+    Friend WithEvents SaveData As System.Windows.Forms.Button
+    Friend WithEvents OpenFileDialog As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents SaveFileDialog As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents InterpoEnableCheck As System.Windows.Forms.CheckBox
+    Friend WithEvents LineInterpoNext As System.Windows.Forms.Button
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents DLOffset As System.Windows.Forms.TextBox
+    Friend WithEvents DLChOutputOnCheck As System.Windows.Forms.CheckBox
+    Friend WithEvents DLOK As System.Windows.Forms.Button
+    Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
+    Friend WithEvents Label11 As System.Windows.Forms.Label
+    Friend WithEvents ColNo As System.Windows.Forms.TextBox
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents SkipLines As System.Windows.Forms.TextBox
+    Friend WithEvents ReadCSVFile As System.Windows.Forms.Button
+    Friend WithEvents Label12 As System.Windows.Forms.Label
+    Friend WithEvents CsvDataRate As System.Windows.Forms.TextBox
+    Friend WithEvents MouseYP As System.Windows.Forms.TextBox
+    Friend WithEvents MouseXP As System.Windows.Forms.TextBox
+    Friend WithEvents Label13 As System.Windows.Forms.Label
+    Friend WithEvents Label14 As System.Windows.Forms.Label
+    Friend WithEvents WInterpoUndo As System.Windows.Forms.Button
+    Friend WithEvents EditWaveRedisp As System.Windows.Forms.Button
+    Friend WithEvents SGIdnQuery As System.Windows.Forms.TextBox
+    Friend WithEvents ArbNoUpDown As System.Windows.Forms.NumericUpDown
+    Friend WithEvents SaveIntMem As System.Windows.Forms.CheckBox
+    Friend WithEvents ExtMemFileName As System.Windows.Forms.TextBox
+    Friend WithEvents SaveExtMem As System.Windows.Forms.CheckBox
+    Friend WithEvents DLLocationCombo As System.Windows.Forms.ComboBox
+    Friend WithEvents SG4204Radio As RadioButton
+    Friend WithEvents IdnQuery As TextBox
+End Class
