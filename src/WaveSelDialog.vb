@@ -15,9 +15,9 @@ Public Class WaveSelDialog
     Public dispdl As Integer
     Public Backup_dispdl As Integer
     Dim FuncSetup As Arb_Editor_Main.FunctionSetup
-    Dim maxmemorysize As Integer
-    Dim range1 As Integer, range2 As Integer
-    Dim Wave_Enable As Boolean
+    Protected maxmemorysize As Integer
+    Protected range1 As Integer, range2 As Integer
+    Protected Wave_Enable As Boolean
     Dim recalldaialogopenflag As Boolean = False
     Dim SamplePoints As Integer
 
@@ -158,8 +158,8 @@ Public Class WaveSelDialog
             End If
         End With
 
-        ' WaveArithDialog receives its own copy of the new waveform.
-        Call dwl.CoppyArray(Wavef, 0, WaveArithDialog.Wavef, 0, Me.maxmemorysize)
+        ' WaveArithDialog receives its own copy of the new waveform; ArithWaveSelD hands it on at OK.
+        If Not TypeOf Me Is ArithWaveSelD Then Call dwl.CoppyArray(Wavef, 0, WaveArithDialog.Wavef, 0, Me.maxmemorysize)
         dwl = dwl
         Wave_Enable = True
 
@@ -203,7 +203,7 @@ Public Class WaveSelDialog
     ''' Needs Wave_Enable. Copies the buffer into a new main array of maxmemorysize + 1 elements and
     ''' passes on the scale and point count.
     ''' </summary>
-    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
+    Protected Overridable Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         ''OKクリック時のイベント処理
         Dim maxamp As Double, minampl As Double
         Dim FA As Arb_Editor_Main
