@@ -121,7 +121,7 @@ Namespace Global.Graph_Obj_Lib_S
             Using g As Graphics = Graphics.FromImage(image), f As New Font(FontFamily.GenericSansSerif, 7.0!)
                 g.Clear(pb.BackColor)
                 For k As Integer = 0 To divisions
-                    Dim text As String = (startValue + (endValue - startValue) * k / divisions).ToString(If(vertical, "G4", "0"))
+                    Dim text As String = ((startValue * (divisions - k) + endValue * k) / divisions).ToString(If(vertical, "G4", "0"))
                     Dim size As SizeF = g.MeasureString(text, f)
                     If vertical Then
                         Dim y As Single = CSng(image.Height * k / divisions - size.Height / 2)

@@ -1,0 +1,159 @@
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs the program's forms on one UI thread as the program does, answers the dialogs a job opens,
+''' and starts the instrument stand-ins once, their console kept in Instruments.
+''' </summary>
+Friend NotInheritable Class Harness
+    Public Shared ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "SG42Tests" & Process.GetCurrentProcess().Id)).FullName
+    Public Shared ReadOnly Instruments As New StringWriter()
+    Private Shared ReadOnly Replies As New Queue(Of Action(Of Form))
+    Private Shared ReadOnly Pump As Control = StartPump()
+
+    Private Shared Function StartPump() As Control
+        Console.SetOut(TextWriter.Synchronized(Instruments))
+        InstrumentStandIn.Program.Start(Folder)
+        Dim made As Control = Nothing
+        Dim ready As New ManualResetEventSlim()
+        Dim ui As New Thread(
+            Sub()
+                made = New Control()
+                Dim handle As IntPtr = made.Handle
+                Dim answering As New System.Windows.Forms.Timer() With {.Interval = 100}
+                AddHandler answering.Tick, AddressOf AnswerDialog
+                answering.Start()
+                ready.Set()
+                Application.Run()
+            End Sub)
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.IsBackground = True
+        ui.Start()
+        ready.Wait()
+        Return made
+    End Function
+
+    ''' <summary>
+    ''' Runs work on the UI thread and waits for it.
+    ''' </summary>
+    Public Shared Sub Run(work As Action)
+        Pump.Invoke(work)
+    End Sub
+
+    ''' <summary>
+    ''' The replies, in order, to the next modal dialogs.
+    ''' </summary>
+    Public Shared Sub Answer(ParamArray replies As Action(Of Form)())
+        SyncLock Replies
+            For Each reply As Action(Of Form) In replies
+                Harness.Replies.Enqueue(reply)
+            Next
+        End SyncLock
+    End Sub
+
+    Private Shared Sub AnswerDialog(sender As Object, e As EventArgs)
+        Dim dialog As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+        If dialog Is Nothing Then Exit Sub
+        ' A dialog that no test expects is cancelled, so that a fault fails the test instead of
+        ' hanging it.
+        SyncLock Replies
+            If Replies.Count > 0 Then Replies.Dequeue()(dialog) Else dialog.DialogResult = DialogResult.Cancel
+        End SyncLock
+    End Sub
+
+    Public Shared Function Press(result As DialogResult) As Action(Of Form)
+        Return Sub(dialog) dialog.DialogResult = result
+    End Function
+
+    ''' <summary>
+    ''' Types the path into a file dialog and accepts it.
+    ''' </summary>
+    Public Shared Function ChooseFile(fileName As String) As Action(Of Form)
+        Return Sub(dialog)
+                   Dim controls As List(Of Control) = AllControls(dialog).ToList()
+                   controls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                   controls.OfType(Of Button)().First(Function(b) b.Text = "Save" OrElse b.Text = "Open").PerformClick()
+               End Sub
+    End Function
+
+    Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
+        For Each c As Control In parent.Controls
+            Yield c
+            For Each inner As Control In AllControls(c)
+                Yield inner
+            Next
+        Next
+    End Function
+
+    ''' <summary>
+    ''' Raises a control's event as a user's action does, through its protected On... method.
+    ''' </summary>
+    Public Shared Sub Raise(target As Control, eventName As String, args As EventArgs)
+        GetType(Control).GetMethod("On" & eventName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, {args})
+    End Sub
+
+    Public Shared Sub PressEnter(target As Control)
+        Raise(target, "PreviewKeyDown", New PreviewKeyDownEventArgs(Keys.Enter))
+    End Sub
+
+    ''' <summary>
+    ''' Waits up to five seconds for what a stand-in does on its own threads.
+    ''' </summary>
+    Public Shared Sub WaitFor(condition As Func(Of Boolean))
+        Dim deadline As Date = Date.Now.AddSeconds(5)
+        While Not condition() AndAlso Date.Now < deadline
+            Thread.Sleep(50)
+        End While
+        Assert.True(condition())
+    End Sub
+
+    ''' <summary>
+    ''' On the UI thread: 波形選択 makes a waveform of 16384 samples, 0.5 Vpp, and OK puts it into
+    ''' the editor; funcIndex follows the dialog's list (0 Sine, 1 Square, 2 Ramp).
+    ''' </summary>
+    Public Shared Function MakeWave(main As Arb_Editor_Main, funcIndex As Integer, cycles As Integer) As WaveSelDialog
+        main.OpenWaveSelForm.PerformClick()
+        Dim selection As WaveSelDialog = My.MyProject.Forms.WaveSelDialog
+        selection.FuncSelCombo.SelectedIndex = funcIndex
+        selection.SamplePointType.Checked = False
+        selection.SamplePointsCombo.SelectedIndex = 0
+        selection.WFCyclesUD.Value = cycles
+        selection.WFAmplitude.Text = "0.5"
+        selection.SelectFunc.PerformClick()
+        selection.OK_Button.PerformClick()
+        Return selection
+    End Function
+
+    ''' <summary>
+    ''' The editor's default instance, the one the dialogs read; default instances are kept per
+    ''' thread, so it is read on the UI thread.
+    ''' </summary>
+    Public Shared ReadOnly Property Editor As Arb_Editor_Main
+        Get
+            Dim form As Arb_Editor_Main = Nothing
+            Run(Sub() form = My.MyProject.Forms.Arb_Editor_Main)
+            Return form
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Closes every window, then starts the editor as the program does, from the test folder; with
+    ''' fresh, the settings of earlier runs are removed first.
+    ''' </summary>
+    Public Shared Function StartEditor(Optional fresh As Boolean = True) As Arb_Editor_Main
+        Run(Sub()
+                For Each open As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    open.Close()
+                Next
+                Directory.SetCurrentDirectory(Folder)
+                If fresh Then
+                    For Each kept As String In Directory.GetFiles(Folder, "*resume.txt")
+                        File.Delete(kept)
+                    Next
+                End If
+                Editor.Show()
+            End Sub)
+        Return Editor
+    End Function
+End Class
