@@ -2,10 +2,6 @@
 ''' The main window's own jobs: start, .dat and CSV files, mouse editing, cursors, status bar.
 ''' </summary>
 Public Class EditorTests
-    Private Shared Function Sine(sample As Integer) As Double
-        Return 0.25 * Math.Sin(2 * Math.PI * sample * 2 / 16384)
-    End Function
-
     <Fact>
     Public Sub SettingsOfTheLastRunAreRestoredAtStart()
         Dim main As Arb_Editor_Main = Harness.StartEditor()
@@ -25,7 +21,7 @@ Public Class EditorTests
     Public Sub SavedDataIsReadBack()
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Dim dat As String = Path.Combine(Harness.Folder, "saved.dat")
-        Harness.Run(Sub() Harness.MakeWave(main, 0, 2))
+        Harness.Run(Sub() Harness.MakeSine(main))
         Harness.Answer(Harness.ChooseFile(dat))
         Harness.Run(Sub() main.SaveData.PerformClick())
         Assert.True(File.Exists(Path.ChangeExtension(dat, ".TXT")))
@@ -40,8 +36,8 @@ Public Class EditorTests
                         Assert.Equal("16384", main.DLPoints.Text)
                         Assert.Equal("0.5", main.DLAmple.Text)
                         Assert.Equal(16384, main.DispPoints)
-                        Assert.Equal(Sine(2048), main.Wavef(2048), 4)
-                        Assert.Equal(Sine(5000), main.Wavef(5000), 4)
+                        Assert.Equal(Harness.Sine(2048), main.Wavef(2048), 4)
+                        Assert.Equal(Harness.Sine(5000), main.Wavef(5000), 4)
                     End Sub)
     End Sub
 
@@ -86,7 +82,7 @@ Public Class EditorTests
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Dim press As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
         Harness.Run(Sub()
-                        Harness.MakeWave(main, 0, 2)
+                        Harness.MakeSine(main)
                         main.InterpoEnableCheck.Checked = True
                         PointAt(main, 2000, 0.1)
                         Harness.Raise(main.DispWavePic, "MouseMove", press)
@@ -97,10 +93,10 @@ Public Class EditorTests
                         Harness.Raise(main.DispWavePic, "MouseDown", press)
                         Assert.Equal(0, main.Wavef(3000), 2)
                         Assert.Equal(0.05, main.Wavef(2500), 2)
-                        Assert.Equal(Sine(5000), main.Wavef(5000), 4)
+                        Assert.Equal(Harness.Sine(5000), main.Wavef(5000), 4)
                         ' 戻し takes back the last click's line.
                         main.WInterpoUndo.PerformClick()
-                        Assert.Equal(Sine(3000), main.Wavef(3000), 4)
+                        Assert.Equal(Harness.Sine(3000), main.Wavef(3000), 4)
                     End Sub)
     End Sub
 
@@ -108,20 +104,20 @@ Public Class EditorTests
     Public Sub CursorsCopyPasteAndCut()
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Harness.MakeWave(main, 0, 2)
+                        Harness.MakeSine(main)
                         main.CursorDispCheck.Checked = True
                         Assert.Equal({7168, 9216}, main.CurrentCursorP)
                         main.CurrentCursorP(0) = 1000 : main.CurrentCursorP(1) = 2000
                         main.CopyPartWave.PerformClick()
                         main.CurrentCursorP(0) = 6000 : main.CurrentCursorP(1) = 5000
                         main.PastePartWave.PerformClick()
-                        Assert.Equal(Sine(1500), main.Wavef(5500), 4)
-                        Assert.Equal(Sine(6500), main.Wavef(6500), 4)
+                        Assert.Equal(Harness.Sine(1500), main.Wavef(5500), 4)
+                        Assert.Equal(Harness.Sine(6500), main.Wavef(6500), 4)
                         main.UndoWave.PerformClick()
-                        Assert.Equal(Sine(5500), main.Wavef(5500), 4)
+                        Assert.Equal(Harness.Sine(5500), main.Wavef(5500), 4)
                         main.CurrentCursorP(0) = 1000 : main.CurrentCursorP(1) = 2000
                         main.CutPartWave.PerformClick()
-                        Assert.Equal(Sine(2500), main.Wavef(1500), 4)
+                        Assert.Equal(Harness.Sine(2500), main.Wavef(1500), 4)
                         Assert.Equal(0, main.Wavef(main.MaxMemorySize - 1))
                     End Sub)
     End Sub
@@ -131,7 +127,7 @@ Public Class EditorTests
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
                         Assert.Equal(Arb_Editor_Main.VERSION, main.ToolStripStatusLabel5.Text)
-                        Harness.MakeWave(main, 0, 2)
+                        Harness.MakeSine(main)
                         Assert.Equal("選択波形を表示しました.", main.ToolStripStatusLabel1.Text)
                         Assert.Equal("データ長:16384", main.ToolStripStatusLabel2.Text)
                         Using g As Graphics = Graphics.FromImage(main.DispWavePic.Image)

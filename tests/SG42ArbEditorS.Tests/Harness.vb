@@ -109,39 +109,35 @@ Friend NotInheritable Class Harness
     End Sub
 
     ''' <summary>
-    ''' On the UI thread: 波形選択 makes a waveform of 16384 samples, 0.5 Vpp, and OK puts it into
-    ''' the editor; funcIndex follows the dialog's list (0 Sine, 1 Square, 2 Ramp).
+    ''' On the UI thread: 波形選択 makes a sine of 16384 samples, 2 cycles, 0.5 Vpp, and OK puts it
+    ''' into the editor.
     ''' </summary>
-    Public Shared Function MakeWave(main As Arb_Editor_Main, funcIndex As Integer, cycles As Integer) As WaveSelDialog
+    Public Shared Sub MakeSine(main As Arb_Editor_Main)
         main.OpenWaveSelForm.PerformClick()
         Dim selection As WaveSelDialog = My.MyProject.Forms.WaveSelDialog
-        selection.FuncSelCombo.SelectedIndex = funcIndex
+        selection.FuncSelCombo.SelectedIndex = 0
         selection.SamplePointType.Checked = False
         selection.SamplePointsCombo.SelectedIndex = 0
-        selection.WFCyclesUD.Value = cycles
+        selection.WFCyclesUD.Value = 2
         selection.WFAmplitude.Text = "0.5"
         selection.SelectFunc.PerformClick()
         selection.OK_Button.PerformClick()
-        Return selection
+    End Sub
+
+    ''' <summary>
+    ''' Sample s of the sine MakeSine makes.
+    ''' </summary>
+    Public Shared Function Sine(s As Integer) As Double
+        Return 0.25 * Math.Sin(2 * Math.PI * s * 2 / 16384)
     End Function
 
     ''' <summary>
-    ''' The editor's default instance, the one the dialogs read; default instances are kept per
-    ''' thread, so it is read on the UI thread.
-    ''' </summary>
-    Public Shared ReadOnly Property Editor As Arb_Editor_Main
-        Get
-            Dim form As Arb_Editor_Main = Nothing
-            Run(Sub() form = My.MyProject.Forms.Arb_Editor_Main)
-            Return form
-        End Get
-    End Property
-
-    ''' <summary>
-    ''' Closes every window, then starts the editor as the program does, from the test folder; with
-    ''' fresh, the settings of earlier runs are removed first.
+    ''' Closes every window, then starts the editor's default instance (the one the dialogs read)
+    ''' as the program does, from the test folder; with fresh, the settings of earlier runs are
+    ''' removed first. Default instances are kept per thread, so only the UI thread reads them.
     ''' </summary>
     Public Shared Function StartEditor(Optional fresh As Boolean = True) As Arb_Editor_Main
+        Dim main As Arb_Editor_Main = Nothing
         Run(Sub()
                 For Each open As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     open.Close()
@@ -152,8 +148,9 @@ Friend NotInheritable Class Harness
                         File.Delete(kept)
                     Next
                 End If
-                Editor.Show()
+                main = My.MyProject.Forms.Arb_Editor_Main
+                main.Show()
             End Sub)
-        Return Editor
+        Return main
     End Function
 End Class

@@ -40,7 +40,7 @@ Public Class InstrumentTests
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Answer(Harness.Press(DialogResult.Yes))
         Harness.Run(Sub()
-                        Harness.MakeWave(main, 0, 2)
+                        Harness.MakeSine(main)
                         main.TCPIpRadio.Checked = True
                         main.SGIPAddress.Text = "127.0.0.1"
                         main.DLChCombo.SelectedIndex = 1

@@ -2,10 +2,6 @@
 ''' 波形演算 (WaveArithDialog) with the waveforms chosen in ArithWaveSelD.
 ''' </summary>
 Public Class WaveArithTests
-    Private Shared Function Sine(sample As Integer) As Double
-        Return 0.25 * Math.Sin(2 * Math.PI * sample * 2 / 16384)
-    End Function
-
     ''' <summary>
     ''' On the UI thread: a 選択 button of 波形演算 opens ArithWaveSelD, which makes a waveform of
     ''' the list's funcIndex and hands it on with OK.
@@ -24,24 +20,24 @@ Public Class WaveArithTests
     Public Sub OperandIsAddedSubtractedAndMultiplied()
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Harness.MakeWave(main, 0, 2)
+                        Harness.MakeSine(main)
                         main.WaveArith.PerformClick()
                         Dim arith As WaveArithDialog = My.MyProject.Forms.WaveArithDialog
                         arith.Redisplay.PerformClick()
                         Choose(arith.ArithWaveSel, 1)
-                        Assert.Equal(Sine(1000), arith.Wavef(1000), 4)
+                        Assert.Equal(Harness.Sine(1000), arith.Wavef(1000), 4)
                         Assert.Equal(0.25, arith.Wavef2(1000), 4)
                         arith.Refresh()
-                        Assert.Equal(Sine(1000) + 0.25, arith.Wavef3(1000), 4)
+                        Assert.Equal(Harness.Sine(1000) + 0.25, arith.Wavef3(1000), 4)
                         arith.MinusRadio.Checked = True
                         arith.Refresh()
-                        Assert.Equal(Sine(1000) - 0.25, arith.Wavef3(1000), 4)
+                        Assert.Equal(Harness.Sine(1000) - 0.25, arith.Wavef3(1000), 4)
                         arith.MultiRadio.Checked = True
                         arith.Refresh()
-                        Assert.Equal(Sine(1000) * 0.25, arith.Wavef3(1000), 4)
-                        Assert.Equal(-Sine(5000) * 0.25, arith.Wavef3(5000), 4)
+                        Assert.Equal(Harness.Sine(1000) * 0.25, arith.Wavef3(1000), 4)
+                        Assert.Equal(-Harness.Sine(5000) * 0.25, arith.Wavef3(5000), 4)
                         arith.OK_Button.PerformClick()
-                        Assert.Equal(Sine(1000) * 0.25, main.Wavef(1000), 4)
+                        Assert.Equal(Harness.Sine(1000) * 0.25, main.Wavef(1000), 4)
                         Assert.Equal("16384", main.DLPoints.Text)
                         Assert.Equal("0.125", main.DLAmple.Text)
                     End Sub)
@@ -51,7 +47,7 @@ Public Class WaveArithTests
     Public Sub ChosenSourceReplacesTheSourceAndKeepsTheOperand()
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Harness.MakeWave(main, 0, 2)
+                        Harness.MakeSine(main)
                         main.WaveArith.PerformClick()
                         Dim arith As WaveArithDialog = My.MyProject.Forms.WaveArithDialog
                         Choose(arith.ArithWaveSel, 1)

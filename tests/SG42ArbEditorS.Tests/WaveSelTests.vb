@@ -2,15 +2,11 @@
 ''' 波形選択 (WaveSelDialog): 新規, 挿入, 点列接続, the grid, 編集波形, 戻す, OK and its kept settings.
 ''' </summary>
 Public Class WaveSelTests
-    Private Shared Function Sine(sample As Integer) As Double
-        Return 0.25 * Math.Sin(2 * Math.PI * sample * 2 / 16384)
-    End Function
-
     <Fact>
     Public Sub NewWaveGoesIntoTheEditorAndComesBack()
         Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Harness.MakeWave(main, 0, 2)
+                        Harness.MakeSine(main)
                         Assert.Equal("16384", main.DLPoints.Text)
                         Assert.Equal("0.5", main.DLAmple.Text)
                         Assert.Equal(0.25, main.Wavef(2048), 4)
@@ -21,17 +17,17 @@ Public Class WaveSelTests
                         Dim selection As WaveSelDialog = My.MyProject.Forms.WaveSelDialog
                         selection.Redisplay.PerformClick()
                         Assert.Equal(1, selection.Wavef(100))
-                        Assert.Equal(Sine(3000), selection.Wavef(3000), 4)
+                        Assert.Equal(Harness.Sine(3000), selection.Wavef(3000), 4)
                     End Sub)
     End Sub
 
     <Fact>
     Public Sub InsertOverwritesOnlyItsSectionAndUndoRestores()
-        Harness.StartEditor()
+        Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Dim selection As WaveSelDialog = Harness.MakeWave(Harness.Editor, 0, 2)
-                        Harness.Editor.OpenWaveSelForm.PerformClick()
-                        selection = My.MyProject.Forms.WaveSelDialog
+                        Harness.MakeSine(main)
+                        main.OpenWaveSelForm.PerformClick()
+                        Dim selection As WaveSelDialog = My.MyProject.Forms.WaveSelDialog
                         selection.SelectFunc.PerformClick()
                         selection.FuncSelCombo.SelectedIndex = 1
                         selection.SamplePointType.Checked = True
@@ -39,17 +35,17 @@ Public Class WaveSelTests
                         selection.InsertWave.PerformClick()
                         Assert.Equal(0.25, selection.Wavef(1000), 4)
                         Assert.Equal(-0.25, selection.Wavef(3000), 4)
-                        Assert.Equal(Sine(9000), selection.Wavef(9000), 4)
+                        Assert.Equal(Harness.Sine(9000), selection.Wavef(9000), 4)
                         selection.UndoWave.PerformClick()
-                        Assert.Equal(Sine(3000), selection.Wavef(3000), 4)
+                        Assert.Equal(Harness.Sine(3000), selection.Wavef(3000), 4)
                     End Sub)
     End Sub
 
     <Fact>
     Public Sub GridPointsAreJoinedByLines()
-        Harness.StartEditor()
+        Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Harness.Editor.OpenWaveSelForm.PerformClick()
+                        main.OpenWaveSelForm.PerformClick()
                         Dim selection As WaveSelDialog = My.MyProject.Forms.WaveSelDialog
                         selection.SelectFunc.PerformClick()
                         selection.DataGridView1.Rows.Add("0", "0")
@@ -65,9 +61,9 @@ Public Class WaveSelTests
 
     <Fact>
     Public Sub GridRowsAreInsertedAndDeletedAtTheCurrentRow()
-        Harness.StartEditor()
+        Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Harness.Editor.OpenWaveSelForm.PerformClick()
+                        main.OpenWaveSelForm.PerformClick()
                         Dim grid As DataGridView = My.MyProject.Forms.WaveSelDialog.DataGridView1
                         grid.Rows.Add("0", "0")
                         grid.Rows.Add("100", "1")
@@ -85,15 +81,15 @@ Public Class WaveSelTests
 
     <Fact>
     Public Sub SettingsAndGridAreKeptBetweenOpenings()
-        Harness.StartEditor()
+        Dim main As Arb_Editor_Main = Harness.StartEditor()
         Harness.Run(Sub()
-                        Harness.Editor.OpenWaveSelForm.PerformClick()
+                        main.OpenWaveSelForm.PerformClick()
                         Dim selection As WaveSelDialog = My.MyProject.Forms.WaveSelDialog
                         selection.FuncSelCombo.SelectedIndex = 2
                         selection.WFAmplitude.Text = "1.5"
                         selection.DataGridView1.Rows.Add("100", "0.5")
                         selection.Cancel_Button.PerformClick()
-                        Harness.Editor.OpenWaveSelForm.PerformClick()
+                        main.OpenWaveSelForm.PerformClick()
                         selection = My.MyProject.Forms.WaveSelDialog
                         Assert.Equal(2, selection.FuncSelCombo.SelectedIndex)
                         Assert.Equal("1.5", selection.WFAmplitude.Text)
