@@ -60,7 +60,8 @@ Namespace Global.Graph_Obj_Lib_S
 
         ''' <summary>
         ''' Draws samples first..last on the last grid: one stroke from the lowest to the highest
-        ''' sample of each pixel column, joined column to column, so millions of samples draw quickly.
+        ''' sample of each pixel column, joined column to column, so millions of samples draw quickly;
+        ''' the callers' mode changes nothing.
         ''' </summary>
         Public Sub PlotWave(ByVal pen As Pen, ByVal wave() As Single, ByVal first As Integer, ByVal last As Integer, ByVal mode As Integer)
             If box Is Nothing Then Exit Sub
@@ -68,26 +69,29 @@ Namespace Global.Graph_Obj_Lib_S
             last = Math.Min(last, UBound(wave))
             If last < first Then Exit Sub
             Dim image As Bitmap = Canvas(box)
+            Dim pixelsPerSample As Double = If(PlotScale(1).x = 0, 0, (image.Width - 2 * margin) / PlotScale(1).x)
             Using g As Graphics = Graphics.FromImage(image)
-                Dim column As Integer = XPixel(first, image.Width)
-                Dim y As Integer = YPixel(wave(first), image.Height)
-                Dim top As Integer = y, bottom As Integer = y
-                For i As Integer = first + 1 To last
-                    Dim x As Integer = XPixel(i, image.Width)
-                    Dim nextY As Integer = YPixel(wave(i), image.Height)
-                    If x <> column Then
-                        If bottom > top Then g.DrawLine(pen, column, top, column, bottom)
-                        g.DrawLine(pen, column, y, x, nextY)
-                        column = x
-                        top = nextY
-                        bottom = nextY
-                    Else
-                        top = Math.Min(top, nextY)
-                        bottom = Math.Max(bottom, nextY)
-                    End If
-                    y = nextY
-                Next
-                If bottom > top Then g.DrawLine(pen, column, top, column, bottom)
+                Dim started As Boolean = False
+                Dim lastX As Integer, lastY As Integer
+                Dim i As Integer = first
+                While i <= last
+                    Dim column As Integer = XPixel(i, image.Width)
+                    ' The column's last sample is the last one left of its right edge.
+                    Dim columnEnd As Integer = last
+                    If pixelsPerSample > 0 Then columnEnd = CInt(Math.Max(i, Math.Min(last, Math.Ceiling((column + 0.5 - margin - 1) / pixelsPerSample) - 1)))
+                    Dim low As Single = wave(i), high As Single = wave(i)
+                    For k As Integer = i + 1 To columnEnd
+                        If wave(k) < low Then low = wave(k)
+                        If wave(k) > high Then high = wave(k)
+                    Next
+                    If started Then g.DrawLine(pen, lastX, lastY, column, YPixel(wave(i), image.Height))
+                    Dim top As Integer = YPixel(high, image.Height), bottom As Integer = YPixel(low, image.Height)
+                    If bottom > top Then g.DrawLine(pen, column, top, column, bottom)
+                    started = True
+                    lastX = column
+                    lastY = YPixel(wave(columnEnd), image.Height)
+                    i = columnEnd + 1
+                End While
             End Using
             box.Invalidate()
         End Sub
@@ -170,7 +174,8 @@ Namespace Global.Graph_Obj_Lib_S
         ''' <summary>
         ''' Writes samples first..last of wave only: cycles periods over that range of
         ''' peak * shape + offset, the phase in degrees. The names are those of WaveSelDialog's list,
-        ''' compared without case; another name leaves the array unchanged.
+        ''' compared without case; another name leaves the array unchanged. No listed type sweeps, so
+        ''' startf and endf change nothing.
         ''' </summary>
         Public Sub GenerateWave(ByVal waveType As String, ByVal first As Integer, ByVal last As Integer, ByVal cycles As Integer, ByVal wave() As Single,
                                 ByVal peak As Double, ByVal offset As Double, ByVal phase As Double, ByVal symmetry As Double, ByVal duty As Double,
