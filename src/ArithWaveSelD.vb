@@ -6,13 +6,7 @@
 Public Class ArithWaveSelD
     Inherits WaveSelDialog
 
-    Protected Overrides Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        If Wave_Enable = False Then
-            MsgBox("波形選択がありません。", MsgBoxStyle.OkOnly, "確認")
-            Exit Sub
-        End If
-        Me.WFRange1UD.Value = Me.range1 : Me.WFRange2UD.Value = Me.range2
-        Me.DialogResult = DialogResult.OK
+    Protected Overrides Sub HandOn()
         With WaveArithDialog
             If .RedispSourceWave.Enabled = False Then
                 dwl.CoppyArray(Wavef, 0, .Wavef, 0, Me.maxmemorysize)
@@ -24,7 +18,6 @@ Public Class ArithWaveSelD
                 .ample_2 = Val(WFAmplitude.Text) : .offset_2 = Val(WFOffset.Text)
             End If
         End With
-        Me.Close()
     End Sub
 
     Private Sub ArithWaveSelD_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed

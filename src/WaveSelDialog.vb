@@ -17,7 +17,7 @@ Public Class WaveSelDialog
     Dim FuncSetup As Arb_Editor_Main.FunctionSetup
     Protected maxmemorysize As Integer
     Protected range1 As Integer, range2 As Integer
-    Protected Wave_Enable As Boolean
+    Dim Wave_Enable As Boolean
     Dim recalldaialogopenflag As Boolean = False
     Dim SamplePoints As Integer
 
@@ -203,10 +203,8 @@ Public Class WaveSelDialog
     ''' Needs Wave_Enable. Copies the buffer into a new main array of maxmemorysize + 1 elements and
     ''' passes on the scale and point count.
     ''' </summary>
-    Protected Overridable Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
+    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         ''OKクリック時のイベント処理
-        Dim maxamp As Double, minampl As Double
-        Dim FA As Arb_Editor_Main
         If Wave_Enable = False Then
             MsgBox("波形選択がありません。", MsgBoxStyle.OkOnly, "確認")
             Exit Sub
@@ -215,6 +213,16 @@ Public Class WaveSelDialog
         ' have moved the boxes.
         Me.WFRange1UD.Value = Me.range1 : Me.WFRange2UD.Value = Me.range2
         Me.DialogResult = DialogResult.OK
+        HandOn()
+        Me.Close()
+    End Sub
+
+    ''' <summary>
+    ''' OK's hand-on: the waveform, its scale and point count go to the editor.
+    ''' </summary>
+    Protected Overridable Sub HandOn()
+        Dim maxamp As Double, minampl As Double
+        Dim FA As Arb_Editor_Main
         FA = Arb_Editor_Main
         FA.Wavef = New Single(Me.maxmemorysize) {}
         dwl.CoppyArray(Me.Wavef, 0, FA.Wavef, 0, Me.maxmemorysize)    ''表示データの更新
@@ -238,7 +246,6 @@ Public Class WaveSelDialog
         FA.Disp_StatusBar("選択波形を表示しました.", FA.DLPoints.Text, "")
         FA.DLAmpleUpdateFlag = False     ''DLAmpleの更新をFalseにする
         FA = Nothing
-        Me.Close()
     End Sub
 
     Private Sub Cancel_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cancel_Button.Click
