@@ -183,6 +183,7 @@ Partial Public Class Arb_Editor_Main
             DSO.SendToDSO("GTL")
             DSO.Close()
         ElseIf iftype > 2 Then
+            IFConnected = False
             If InitDevice52(iftype, IPAddress.Text) <> 0 Then
                 Disp_StatusBar("オシロ波形転送中止.", "", "ｵｼﾛ波形")
                 Exit Sub
@@ -270,6 +271,9 @@ Partial Public Class Arb_Editor_Main
 
         Exit Sub
 paramerror:
+        ' A connection opened in this run is closed again.
+        If IFConnected And iftype < 2 Then DSO.Close()
+        If IFConnected And iftype > 2 Then ds52.Close()
         MsgBox("オシロ関連エラーです｡" + vbLf + "装置状態を見直して下さい!", vbOKOnly, "確認")
         Disp_StatusBar("オシロ関連エラー.", DSO.WaveLength, "ｵｼﾛ波形")
         On Error GoTo 0
@@ -279,7 +283,7 @@ paramerror:
         Dim rets As String = "e0"
         Dim rets2 As String
         ' The last character (the unit) is dropped, then a trailing n, u or m becomes an exponent,
-        ' so "100ns" gives "100e-9".
+        ' so "100ns" gives "100e-9" and "100s" gives "100e0".
         retp = Strings.Left(tdel, Len(tdel) - 1)
         rets2 = Strings.Right(retp, 1)
         If rets2 = "n" Then
@@ -289,7 +293,8 @@ paramerror:
         ElseIf rets2 = "m" Then
             rets = "e-3"
         End If
-        ConvEngUnitToVal52 = Strings.Left(retp, Len(retp) - 1) & rets
+        If rets <> "e0" Then retp = Strings.Left(retp, Len(retp) - 1)
+        ConvEngUnitToVal52 = retp & rets
     End Function
 
     Private Function get_SaraV(sara As String) As Double
@@ -422,7 +427,7 @@ paramerror:
 optype_err52:
         Exit Function
     End Function
-    Public Sub GetAdjMaxMin_Log(maxv As Single, ByRef minv As Single, ByRef xdiv As Double)
+    Public Sub GetAdjMaxMin_Log(ByRef maxv As Single, ByRef minv As Single, ByRef xdiv As Double)
 
         Dim i As Double
         If minv > 0 Then

@@ -78,6 +78,8 @@ Partial Public Class Arb_Editor_Main
                 i = CurrentCursorP(1)
                 CurrentCursorP(1) = CurrentCursorP(0)
                 CurrentCursorP(0) = i
+                ' The dragged cursor has passed the other, so it now moves the other slot.
+                CursorNO = 1 - CursorNO
             End If
 
             ' The dragged cursor follows the pointer; the other stays at its stored position.
@@ -285,7 +287,7 @@ Err0:
                 ' Maps copy index i linearly onto the paste span; e.g. copy 100..200 into 300..500
                 ' puts i=150 at 2*50+300=400. The quotient is floating point, and assigning it to
                 ' the Integer rounds it.
-                x1 = (PasteR(1) - PasteR(0)) / (CoppyR(1) - CoppyR(0)) * (i - CoppyR(0)) + PasteR(0)
+                x1 = (PasteR(1) - PasteR(0)) / Max(CoppyR(1) - CoppyR(0), 1) * (i - CoppyR(0)) + PasteR(0)
                 ' Target points less than 2 apart (same length or shrinking) take the sample
                 ' directly; wider gaps are filled with a straight line.
                 If Abs(x1 - X0) < 2 Then
@@ -308,7 +310,7 @@ Err0:
             ' samples may already hold pasted values.
             X0 = PasteR(0)
             For i = CoppyR(0) To CoppyR(1)
-                x1 = (PasteR(1) - PasteR(0)) / (CoppyR(1) - CoppyR(0)) * (i - CoppyR(0)) + PasteR(0)
+                x1 = (PasteR(1) - PasteR(0)) / Max(CoppyR(1) - CoppyR(0), 1) * (i - CoppyR(0)) + PasteR(0)
                 If Abs(x1 - X0) < 2 Then
                     Wavef(x1) = Wavef(i)
                 Else
@@ -355,7 +357,8 @@ Err0:
     Private Sub DLOK_Click(sender As System.Object, e As System.EventArgs) Handles DLOK.Click
         Dim SourceList(10) As String '波形 SOURCE_LIST, 10 チャネル
         Dim i As Integer
-        ' Sized from DLPoints.Text as entered; dataByte holds 2 bytes per sample plus 100, so the
+        Check_DL_Param()
+        ' Sized from DLPoints.Text as checked; dataByte holds 2 bytes per sample plus 100, so the
         ' command text before the samples must fit in those 100 bytes.
         Dim datax(Val(DLPoints.Text)) As Single
         Dim daqcommand As String
@@ -367,7 +370,6 @@ Err0:
         DownLoadBox.Enabled = False
         DeviceIDF.Enabled = False
 
-        Check_DL_Param()
         DataLength = Val(DLPoints.Text)
 
         Disp_StatusBar("SGに編集波形をダウンロードしています.", DLPoints.Text, "波形ﾀﾞｳﾝﾛｰﾄﾞ")
@@ -416,6 +418,7 @@ Err0:
             Exit Sub
         End If
         ' 2000 ms timeout; any open or I/O error goes to Err0.
+        sg42 = Nothing
         sg42 = rm.Open(sgiftype, AccessMode.NO_LOCK, 2000, "")
         sg42.SendEndEnabled = True
         SGIdnQuery.Text = GetQResp42(sg42, "*IDN?")
@@ -464,6 +467,7 @@ Err0:
 
         Exit Sub
 Err0:   'エラーの時の処理
+        If Not sg42 Is Nothing Then sg42.Close()
         MsgBox("装置接続エラーです｡" & vbLf & "装置設定を見直して下さい!", , "確認")
         Disp_StatusBar("ダウンロード失敗です.", DLPoints.Text, "波形ﾀﾞｳﾝﾛｰﾄﾞ")
         SGSetupBox.Enabled = True
@@ -523,7 +527,7 @@ Err0:   'エラーの時の処理
     ''' <summary>
     ''' Same amplitude and offset limits, with an amplitude floor of 0.002.
     ''' </summary>
-    Private Sub Check_Ampl_Offset(ByVal Sample As String, ByVal Soffset As String)
+    Private Sub Check_Ampl_Offset(ByRef Sample As String, ByRef Soffset As String)
         Dim ampl As Double
 
         If IsNumeric(Sample) Then
@@ -631,6 +635,7 @@ Err0:   'エラーの時の処理
             Disp_StatusBar("SGと接続中止.", "", "SG接続")
             Exit Sub
         End If
+        sg42 = Nothing
         sg42 = rm.Open(sgiftype, AccessMode.NO_LOCK, 2000, "")
         sg42.SendEndEnabled = True
         SGIdnQuery.Text = GetQResp42(sg42, "*IDN?")
@@ -640,6 +645,7 @@ Err0:   'エラーの時の処理
 
         Exit Sub
 Err0:   'エラーの時の処理
+        If Not sg42 Is Nothing Then sg42.Close()
         MsgBox("装置接続エラーです｡" & vbLf & "装置設定を見直して下さい!", , "確認")
         Disp_StatusBar("SGと接続エラー.", "", "SG接続")
         On Error GoTo 0

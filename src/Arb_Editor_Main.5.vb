@@ -47,9 +47,9 @@ Partial Public Class Arb_Editor_Main
                 If .WFRange2UD.Value > .WFRange2UD.Maximum Then .WFRange2UD.Value = .WFRange2UD.Maximum
                 If .WFRange1UD.Value > .WFRange1UD.Maximum Then .WFRange1UD.Value = .WFRange1UD.Maximum
             End If
-            ' Caps the download length to the new memory size. CDbl throws on non-numeric text in
-            ' DLPoints.
-            If CDbl(DLPoints.Text) > MaxMemorySize Then DLPoints.Text = CStr(MaxMemorySize)
+            ' Caps the download length to the new memory size. Val reads non-numeric text in
+            ' DLPoints as 0.
+            If Val(DLPoints.Text) > MaxMemorySize Then DLPoints.Text = CStr(MaxMemorySize)
         End With
 
         With WaveArithDialog
@@ -397,6 +397,7 @@ SaveResumeParamError:
         Else
             ' Segmented transfer runs only when the *OPT? reply matches this string exactly.
             If dlmem <> "OFFICAL" Then
+                sg42.Close()
                 MsgBox("転送できません｡", MsgBoxStyle.OkOnly, "SGとの接続")
                 Exit Sub
             End If
@@ -406,6 +407,8 @@ SaveResumeParamError:
             Dim cnt As Integer
 
             cnt = 0
+            ' The download boxes stay disabled while DoEvents below lets other clicks run.
+            SGSetupBox.Enabled = False : DownLoadBox.Enabled = False
             ' Every segment but the last is flagged CON, and the last is flagged END. Example,
             ' 12000 points: 0-4999 CON, 5000-9999 CON, then 2000 points END. For 20000 points the
             ' last segment is a full 5000 with END.
@@ -425,6 +428,7 @@ SaveResumeParamError:
                     con_flag = "END"
                 End If
             Loop
+            SGSetupBox.Enabled = True : DownLoadBox.Enabled = True
 
             sg42.Close()
             holdstr = "ダウンロードしました!"
@@ -467,8 +471,8 @@ SaveResumeParamError:
         ' ダイアログを表示する
         If SaveFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             ' The settings go to a .TXT file beside the chosen file. The samples go to the chosen
-            ' file itself. CInt and CDbl throw on non-numeric text in these boxes.
-            SaveDataInf(SaveFileDialog.FileName, CInt(DLPoints.Text), DispPoints, pscale, CDbl(DLAmple.Text), CDbl(DLOffset.Text), _
+            ' file itself. Val reads non-numeric text in these boxes as 0.
+            SaveDataInf(SaveFileDialog.FileName, CInt(Val(DLPoints.Text)), DispPoints, pscale, Val(DLAmple.Text), Val(DLOffset.Text), _
                         YFullScale, SG4208Radio.Checked, MemoryopCheck.Checked)
 
             Call dwl.FileBinWrite(SaveFileDialog.FileName, Wavef, DispPoints)
@@ -485,6 +489,7 @@ SaveResumeParamError:
 
         CursorDispCheck.Checked = False
         InterpoEnableCheck.Checked = False
+        On Error GoTo RecallError
         ' File selection
         OpenFileDialog.FileName = "*.dat"
         OpenFileDialog.Filter = "DATファイル(*.dat)|*.dat|すべてのファイル(*.*)|*.*"
@@ -504,12 +509,14 @@ SaveResumeParamError:
         Else
             Disp_StatusBar("波形データ読出し中止.", DLPoints.Text, "波形読出し")
         End If
-
+        Exit Sub
+RecallError:
+        Disp_StatusBar("波形データ読出しエラー.", DLPoints.Text, "波形読出し")
     End Sub
 
     ''' <summary>
-    ''' Reads the .TXT written by SaveDataInf, in the same line order. Under Resume Next, a missing
-    ''' or short file raises nothing, and the ByRef values it cannot read stay unchanged.
+    ''' Reads the .TXT written by SaveDataInf, in the same line order. The first error, such as a
+    ''' missing or short file, closes the file and is passed on to the caller.
     ''' </summary>
     Private Sub RecallDataInf(ByVal filename As String, ByRef dlp As String, ByRef displ As Integer, ByRef pscale() As PointD, _
                               ByRef dlample As String, ByRef dloffset As String, ByRef wavemax As Double, ByRef sg4222radio As Boolean, _
@@ -521,7 +528,7 @@ SaveResumeParamError:
 
         '------ OPEN A FILE IF NOT ALREADY OPEN ------------
 
-        On Error Resume Next                  'Initialize error handling
+        On Error GoTo RecallDataInfError      'Initialize error handling
         ln = Len(filename)
         ' Replaces the last four characters, so "C:\w\SG42_Data.dat" becomes "C:\w\SG42_Data.TXT".
         ' This assumes a three-letter extension. A name shorter than four characters makes Left
@@ -567,6 +574,10 @@ SaveResumeParamError:
 
         FileClose(FPNo)
         On Error GoTo 0
+        Exit Sub
+RecallDataInfError:
+        FileClose(FPNo)
+        Err.Raise(Err.Number)
 
     End Sub
 

@@ -123,9 +123,9 @@ Partial Public Class Arb_Editor_Main
         If ColNo < 1 Then
             ColNo = 1
         End If
-        ' ITEMS holds indices 0 to 9, so ColNo is kept at 9 or below and ColNo - 1 stays in range.
-        If ColNo > 9 Then
-            ColNo = 9
+        ' ITEMS holds indices 0 to 9, so ColNo is kept at 10 or below and ColNo - 1 stays in range.
+        If ColNo > 10 Then
+            ColNo = 10
         End If
         fn = FreeFile()
         FileOpen(fn, FileName, OpenMode.Input, OpenAccess.Default)
@@ -168,6 +168,7 @@ Partial Public Class Arb_Editor_Main
         On Error GoTo 0
         Return Ofs
 ReadError:
+        FileClose(fn)
         On Error GoTo 0
         Return -1
     End Function

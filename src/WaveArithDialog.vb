@@ -65,7 +65,7 @@ Public Class WaveArithDialog
             .DLPoints.Text = WFRange2UD.Value + 1
             .DispPoints = CInt(.DLPoints.Text)
             Dim ymax As Double, ymin As Double
-            .Get_Wave_MaxMin(Wavef3, 0L, WFRange2UD.Value - 1, ymax, ymin)
+            .Get_Wave_MaxMin(Wavef3, 0L, WFRange2UD.Value, ymax, ymin)
             If Abs(ymax) < Abs(ymin) Then
                 ymax = ymin
             End If

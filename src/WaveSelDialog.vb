@@ -125,8 +125,6 @@ Public Class WaveSelDialog
             dispdl = range2 + 1
         End If
 
-        ''区間データ（FileBinWrite予定）
-        dwl.FileBinWrite(Arb_Editor_Main.ProgLoadPath & WAVE_BUFFER_FILE, Wavef, Me.maxmemorysize)
         Pscale(0).x = 0 : Pscale(1).x = dispdl
         ' The Y span is 1.2 times the peak-to-peak around the offset. With amplitude 0.5 and
         ' offset 0, the span is -0.3..0.3.
@@ -134,10 +132,8 @@ Public Class WaveSelDialog
         
         Arb_Editor_Main.GetAdjMaxMin2(Pscale(1).y, Pscale(0).y)
         dwl.SetPlotScale(Pscale)
-        ' Array assignment copies the reference, so PlotScale_Backup and Pscale are the same array
-        ' until Pscale is reassigned. Later writes to Pscale elements also change the backup that
-        ' UndoWave restores.
-        Me.PlotScale_Backup = Pscale
+        ' A copy, so later writes to Pscale elements leave the scale that UndoWave restores.
+        Me.PlotScale_Backup = Pscale.Clone()
         ' This stores range2, not dispdl, so after Undo the plot covers indices 0..range2-1.
         Backup_dispdl = range2
         ''波形の生成
@@ -157,6 +153,9 @@ Public Class WaveSelDialog
                 .PlotXYAxisScale(XAxisScalePB, 4, YAxisScalePB, MARGINX) ''スケールの表示
             End If
         End With
+        ' Written after generation, so UndoWave restores the generated waveform with its scale.
+        ''区間データ（FileBinWrite予定）
+        dwl.FileBinWrite(Arb_Editor_Main.ProgLoadPath & WAVE_BUFFER_FILE, Wavef, Me.maxmemorysize)
 
         ' WaveArithDialog receives its own copy of the new waveform; ArithWaveSelD hands it on at OK.
         If Not TypeOf Me Is ArithWaveSelD Then Call dwl.CoppyArray(Wavef, 0, WaveArithDialog.Wavef, 0, Me.maxmemorysize)
@@ -379,7 +378,7 @@ Public Class WaveSelDialog
     ''' Reloads the last backup file and scale. Wave_Enable and range1/range2 stay unchanged.
     ''' </summary>
     Private Sub UndoWave_Click(sender As Object, e As EventArgs) Handles UndoWave.Click
-        Pscale = Me.PlotScale_Backup
+        Pscale = Me.PlotScale_Backup.Clone()
         dwl.SetPlotScale(Pscale)
 
         dispdl = Backup_dispdl
@@ -810,8 +809,8 @@ L0:
             dispdl = range2 + 1
         End If
         dwl.CoppyArray(Arb_Editor_Main.Wavef, 0, Wavef, 0, Me.maxmemorysize)
-        ' Pscale now shares the main form's scale array.
-        Pscale = Arb_Editor_Main.pscale
+        ' A copy of the main form's scale, so what this window does leaves the editor's scale.
+        Pscale = Arb_Editor_Main.pscale.Clone()
         dwl.SetPlotScale(Pscale)
         With wl
             .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, dwl, MARGINX, MARGINX, True) ''波形表示画面のグリッドの表示
@@ -825,7 +824,7 @@ L0:
         wl = Nothing
         ' The backup is taken after the copy, so Undo returns to this waveform.
         dwl.FileBinWrite(Arb_Editor_Main.ProgLoadPath & WAVE_BUFFER_FILE, Wavef, Me.maxmemorysize) ''バックアップファイル
-        PlotScale_Backup = Pscale : Backup_dispdl = range2
+        PlotScale_Backup = Pscale.Clone() : Backup_dispdl = range2
         Wave_Enable = True
         Exit Sub
 L0:
@@ -1121,7 +1120,8 @@ L0:
     End Sub
 
     Private Sub CutRow_Click(sender As Object, e As EventArgs) Handles CutRow.Click
-        If DataGridView1.Rows.Count = 0 Then Exit Sub
+        ' The empty new-row alone has no data row to remove.
+        If DataGridView1.Rows.Count <= 1 Then Exit Sub
         Dim i As Integer, cur_index As Integer
         cur_index = DataGridView1.CurrentRow.Index
         For i = cur_index + 1 To DataGridView1.RowCount - 1

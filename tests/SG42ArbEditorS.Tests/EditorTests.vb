@@ -67,16 +67,6 @@ Public Class EditorTests
                     End Sub)
     End Sub
 
-    ''' <summary>
-    ''' Puts the pointer over sample s at value v, as the editor's mouse code reads it.
-    ''' </summary>
-    Private Shared Sub PointAt(main As Arb_Editor_Main, s As Double, v As Double)
-        Dim pic As PictureBox = main.DispWavePic
-        Dim x As Integer = CInt(pic.Left + main.WaveFrame.Left + Arb_Editor_Main.MARGINX + 1 + s * (pic.Width - 20) / main.dwl.PlotScale(1).x)
-        Dim y As Integer = CInt(pic.Top + main.WaveFrame.Top + 1 + (main.dwl.PlotScale(1).y - v) * pic.Height / (main.dwl.PlotScale(1).y - main.dwl.PlotScale(0).y))
-        Cursor.Position = main.PointToScreen(New Point(x, y))
-    End Sub
-
     <Fact>
     Public Sub ClicksAreJoinedByLinesAndUndone()
         Dim main As Arb_Editor_Main = Harness.StartEditor()
@@ -84,12 +74,12 @@ Public Class EditorTests
         Harness.Run(Sub()
                         Harness.MakeSine(main)
                         main.InterpoEnableCheck.Checked = True
-                        PointAt(main, 2000, 0.1)
+                        Harness.PointAt(main, 2000, 0.1)
                         Harness.Raise(main.DispWavePic, "MouseMove", press)
                         Assert.InRange(CInt(main.MouseXP.Text), 1970, 2030)
                         Assert.Equal(0.1, CDbl(main.MouseYP.Text), 2)
                         Harness.Raise(main.DispWavePic, "MouseDown", press)
-                        PointAt(main, 4000, -0.1)
+                        Harness.PointAt(main, 4000, -0.1)
                         Harness.Raise(main.DispWavePic, "MouseDown", press)
                         Assert.Equal(0, main.Wavef(3000), 2)
                         Assert.Equal(0.05, main.Wavef(2500), 2)
@@ -119,6 +109,12 @@ Public Class EditorTests
                         main.CutPartWave.PerformClick()
                         Assert.Equal(Harness.Sine(2500), main.Wavef(1500), 4)
                         Assert.Equal(0, main.Wavef(main.MaxMemorySize - 1))
+                        ' A copy range of one sample pastes that sample.
+                        main.CurrentCursorP(0) = 500 : main.CurrentCursorP(1) = 500
+                        main.CopyPartWave.PerformClick()
+                        main.CurrentCursorP(0) = 3000 : main.CurrentCursorP(1) = 3000
+                        main.PastePartWave.PerformClick()
+                        Assert.Equal(Harness.Sine(500), main.Wavef(3000), 4)
                     End Sub)
     End Sub
 

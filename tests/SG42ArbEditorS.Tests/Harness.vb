@@ -98,6 +98,16 @@ Friend NotInheritable Class Harness
     End Sub
 
     ''' <summary>
+    ''' Puts the pointer over sample s at value v, as the editor's mouse code reads it.
+    ''' </summary>
+    Public Shared Sub PointAt(main As Arb_Editor_Main, s As Double, v As Double)
+        Dim pic As PictureBox = main.DispWavePic
+        Dim x As Integer = CInt(pic.Left + main.WaveFrame.Left + Arb_Editor_Main.MARGINX + 1 + s * (pic.Width - 20) / main.dwl.PlotScale(1).x)
+        Dim y As Integer = CInt(pic.Top + main.WaveFrame.Top + 1 + (main.dwl.PlotScale(1).y - v) * pic.Height / (main.dwl.PlotScale(1).y - main.dwl.PlotScale(0).y))
+        Cursor.Position = main.PointToScreen(New Point(x, y))
+    End Sub
+
+    ''' <summary>
     ''' Waits up to five seconds for what a stand-in does on its own threads.
     ''' </summary>
     Public Shared Sub WaitFor(condition As Func(Of Boolean))
@@ -109,17 +119,17 @@ Friend NotInheritable Class Harness
     End Sub
 
     ''' <summary>
-    ''' On the UI thread: 波形選択 makes a sine of 16384 samples, 2 cycles, 0.5 Vpp, and OK puts it
-    ''' into the editor.
+    ''' On the UI thread: 波形選択 makes a sine of 16384 samples, 2 cycles, 0.5 Vpp (or amplitude),
+    ''' and OK puts it into the editor.
     ''' </summary>
-    Public Shared Sub MakeSine(main As Arb_Editor_Main)
+    Public Shared Sub MakeSine(main As Arb_Editor_Main, Optional amplitude As String = "0.5")
         main.OpenWaveSelForm.PerformClick()
         Dim selection As WaveSelDialog = My.MyProject.Forms.WaveSelDialog
         selection.FuncSelCombo.SelectedIndex = 0
         selection.SamplePointType.Checked = False
         selection.SamplePointsCombo.SelectedIndex = 0
         selection.WFCyclesUD.Value = 2
-        selection.WFAmplitude.Text = "0.5"
+        selection.WFAmplitude.Text = amplitude
         selection.SelectFunc.PerformClick()
         selection.OK_Button.PerformClick()
     End Sub

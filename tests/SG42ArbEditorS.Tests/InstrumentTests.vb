@@ -59,6 +59,21 @@ Public Class InstrumentTests
         Assert.Equal("32767", samples(2048))
         Assert.Equal("-32767", samples(6144))
         Assert.Equal(CInt(32767 * Math.Sin(2 * Math.PI * 1000 * 2 / 16384)), CInt(samples(1000)))
+        ' A line drawn above the full scale raises the amplitude, which is sent clamped to 20 Vpp.
+        Harness.Answer(Harness.Press(DialogResult.Yes))
+        Harness.Run(Sub()
+                        Harness.MakeSine(main, "19")
+                        main.InterpoEnableCheck.Checked = True
+                        Dim press As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
+                        Harness.PointAt(main, 2000, 15)
+                        Harness.Raise(main.DispWavePic, "MouseDown", press)
+                        Harness.PointAt(main, 3000, 15)
+                        Harness.Raise(main.DispWavePic, "MouseDown", press)
+                        main.ExtMemFileName.Text = "Clamped"
+                        main.DLOK.PerformClick()
+                        Assert.Equal("20", main.DLAmple.Text)
+                    End Sub)
+        Harness.WaitFor(Function() Harness.Instruments.ToString().Contains("WVNM,Clamped,FREQ,2500,AMPL,20,OFST,0,WAVEDATA, 16384 samples"))
     End Sub
 
     <Fact>

@@ -18,6 +18,12 @@ Public Class WaveSelTests
                         selection.Redisplay.PerformClick()
                         Assert.Equal(1, selection.Wavef(100))
                         Assert.Equal(Harness.Sine(3000), selection.Wavef(3000), 4)
+                        ' A waveform made from there and cancelled leaves the editor's scale.
+                        Dim top As Double = main.pscale(1).y
+                        selection.WFAmplitude.Text = "4"
+                        selection.SelectFunc.PerformClick()
+                        selection.Cancel_Button.PerformClick()
+                        Assert.Equal(top, main.pscale(1).y)
                     End Sub)
     End Sub
 
@@ -38,6 +44,10 @@ Public Class WaveSelTests
                         Assert.Equal(Harness.Sine(9000), selection.Wavef(9000), 4)
                         selection.UndoWave.PerformClick()
                         Assert.Equal(Harness.Sine(3000), selection.Wavef(3000), 4)
+                        ' Right after 新規, 戻す keeps the new waveform.
+                        selection.SelectFunc.PerformClick()
+                        selection.UndoWave.PerformClick()
+                        Assert.Equal(0.25, selection.Wavef(1000), 4)
                     End Sub)
     End Sub
 
@@ -75,6 +85,8 @@ Public Class WaveSelTests
                         Assert.Equal("", CStr(grid(0, 0).Value))
                         Assert.Equal("100", CStr(grid(0, 1).Value))
                         My.MyProject.Forms.WaveSelDialog.ClearList.PerformClick()
+                        Assert.Equal(1, grid.RowCount)
+                        My.MyProject.Forms.WaveSelDialog.CutRow.PerformClick()
                         Assert.Equal(1, grid.RowCount)
                     End Sub)
     End Sub
