@@ -240,7 +240,7 @@ ReadError:
             With dwl
                 .DispGridforArbEdit(pengrid, System.Drawing.Color.Navy, DispWavePic, dwl, 20, MARGINX, True)
                 .PlotWave(pench(0), Wavef, 0, DispPoints - 1, 1)
-                .PlotXYAxisScale(XAxisScalePB, MARGINX, YAxisScalePB, MARGINX)
+                .PlotXYAxisScale(XAxisScalePB, 10, YAxisScalePB, 10)
             End With
         End If
     End Sub

@@ -28,7 +28,7 @@ Partial Public Class Arb_Editor_Main
         x = pos.X
         y = pos.Y
         ReDim xRg(1), YRg(1)
-        x0sa = DispWavePic.Left + WaveFrame.Left + Me.MARGINX + 1   'waveframeのマージンの１ピクセル右のx座標
+        x0sa = DispWavePic.Left + WaveFrame.Left + MARGINX + 1   'waveframeのマージンの１ピクセル右のx座標
         'プロットの範囲を求める
         xRg(0) = dwl.PlotScale(0).x
         xRg(1) = dwl.PlotScale(1).x
@@ -663,7 +663,7 @@ Err0:   'エラーの時の処理
     End Function
 
     ''' <summary>
-    ''' Copies characters up to the first code equal to MARGINX or 13, dropping NULs.
+    ''' Copies characters up to the first line feed (10) or carriage return (13), dropping NULs.
     ''' </summary>
     Function GPTrim(ByRef rbuf As String) As String
         Dim i
@@ -673,7 +673,7 @@ Err0:   'エラーの時の処理
         For i = 1 To Len(rbuf)
             rbuf1 = Mid(rbuf, i, 1)
             Select Case Asc(rbuf1)
-                Case MARGINX, 13
+                Case 10, 13
                     Exit For
                 Case 0
                 Case Else

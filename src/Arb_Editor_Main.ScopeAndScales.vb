@@ -175,9 +175,9 @@ Partial Public Class Arb_Editor_Main
             dwl.PlotWave(pench(0), Wave.Wf, 0, DSO.WaveLength - 1, 1)
 
             If DSO.WaveLength < 5000000 Then
-                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, MARGINX)
+                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, 10)
             Else
-                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, MARGINX)
+                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, 10)
             End If
 
             DSO.SendToDSO("GTL")
@@ -240,9 +240,9 @@ Partial Public Class Arb_Editor_Main
             dwl.PlotWave(pench(0), Wave.Wf, 0, DSO.WaveLength - 1, 1)
 
             If DSO.WaveLength < 5000000 Then
-                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, MARGINX)
+                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, 10)
             Else
-                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, MARGINX)
+                dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, 10)
             End If
             ds52.Close()
         End If
@@ -503,7 +503,7 @@ optype_err52:
             ElseIf mtai < 5 Then
                 mtai = 5
             Else
-                mtai = MARGINX
+                mtai = 10
             End If
 
             GetScaleOverV = mtai * 10 ^ keta
@@ -527,10 +527,10 @@ optype_err52:
                 mtai = 1
             ElseIf mtai < 5 Then
                 mtai = 2
-            ElseIf mtai < MARGINX Then
+            ElseIf mtai < 10 Then
                 mtai = 5
             Else
-                mtai = MARGINX
+                mtai = 10
             End If
 
             GetScaleUnderV = mtai * 10 ^ keta
@@ -608,8 +608,8 @@ optype_err52:
             ka = 5
         ElseIf ka <= 8 Then
             ka = 8
-        ElseIf ka <= MARGINX Then
-            ka = MARGINX
+        ElseIf ka <= 10 Then
+            ka = 10
 
         End If
         RoundVdiv = ka * veep
@@ -629,7 +629,7 @@ optype_err52:
         dwl.DispGridforArbEdit(pengrid, Color.Navy, DispWavePic, dwl, 16, MARGINX, True)
         dwl.PlotWave(pench(0), Wavef, stp, endp, 1)
 
-        dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, MARGINX)
+        dwl.PlotXYAxisScale(XAxisScalePB, 8, YAxisScalePB, 10)
 
         MouseUpp(0) = 0.0#
         ' Redrawing resets the chain, so the next click sets a single point.

@@ -351,7 +351,7 @@ SaveResumeParamError:
         'Wave setting
         ReDim Wavef(16000000)
         With dwl
-            .GenerateWave("SINE", 0, DataPoint, MARGINX, Wavef, DLAmpleValue / 2, 0, 0, 0, 0, 0, 0)
+            .GenerateWave("SINE", 0, DataPoint, 10, Wavef, DLAmpleValue / 2, 0, 0, 0, 0, 0, 0)
         End With
 
         pscale(0).x = 0 : pscale(1).x = DataPoint - 0

@@ -145,12 +145,12 @@ Public Class WaveSelDialog
                           startf, endf)
             ''区間指定部の表示と背景黒色
             ''波形グリッドの表示（背景黒色） 
-            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, Wp, XSCALEMIN, MARGINX, True)
+            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, Wp, 0, MARGINX, True)
             .PlotWave(Arb_Editor_Main.pench(0), Wavef, range1, range2, 1)
             If Pscale(1).x < 1000000 Then
-                .PlotXYAxisScale(XAxisScalePB, MARGINX, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 10, YAxisScalePB, 10) ''スケールの表示
             Else
-                .PlotXYAxisScale(XAxisScalePB, 4, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 4, YAxisScalePB, 10) ''スケールの表示
             End If
         End With
         ' Written after generation, so UndoWave restores the generated waveform with its scale.
@@ -343,7 +343,7 @@ Public Class WaveSelDialog
                           RawWaveRange1, RawWaveRange2, cycles, _
                           Wavef, ample / 2, offset, phase, symmetryv, duty, startf, endf)
             ''区間指定部の表示と背景黒色
-            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, dwl, MARGINX, MARGINX, True) ''波形表示画面のグリッドの表示
+            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, dwl, 10, MARGINX, True) ''波形表示画面のグリッドの表示
             Pscale(0).x = 0 : Pscale(1).x = dispdl
             ''最大・最小値の計算
             Dim ymin As Double, ymax As Double
@@ -365,9 +365,9 @@ Public Class WaveSelDialog
             .SetPlotScale(Pscale)
             .PlotWave(Arb_Editor_Main.pench(0), Wavef, range1, range2, 1)
             If Pscale(1).x <= 10000 Then
-                .PlotXYAxisScale(XAxisScalePB, MARGINX, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 10, YAxisScalePB, 10) ''スケールの表示
             Else
-                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, 10) ''スケールの表示
             End If
         End With
 
@@ -384,12 +384,12 @@ Public Class WaveSelDialog
         dispdl = Backup_dispdl
         With dwl
             .FileBinRead(Arb_Editor_Main.ProgLoadPath & WAVE_BUFFER_FILE, Wavef, Me.maxmemorysize)    ''表示データの更新
-            .DispGridforArbEdit(pengrid, Color.Navy, DispWavePic, dwl, MARGINX, MARGINX, True) ''波形表示画面のグリッドの表示
+            .DispGridforArbEdit(pengrid, Color.Navy, DispWavePic, dwl, 10, MARGINX, True) ''波形表示画面のグリッドの表示
             .PlotWave(pench(0), Wavef, 0, dispdl - 1, 1)
             If Pscale(1).x <= 10000 Then
-                .PlotXYAxisScale(XAxisScalePB, MARGINX, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 10, YAxisScalePB, 10) ''スケールの表示
             Else
-                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, 10) ''スケールの表示
             End If
         End With
 
@@ -520,15 +520,15 @@ Public Class WaveSelDialog
     End Sub
 
     ''' <summary>
-    ''' Keeps at least MARGINX (10) samples between the ends, capped at Maximum. Setting the same
+    ''' Keeps at least 10 samples between the ends, capped at Maximum. Setting the same
     ''' value again does not raise another event.
     ''' </summary>
     Private Sub WFRange2UD_ValueChanged(sender As Object, e As EventArgs) Handles WFRange2UD.ValueChanged
         Dim r1 As Integer, r2 As Integer
         r1 = WFRange1UD.Value : r2 = WFRange2UD.Value
         ''小さすぎるレンジの防止
-        If r2 - r1 < MARGINX Then
-            r2 = r1 + MARGINX
+        If r2 - r1 < 10 Then
+            r2 = r1 + 10
             If r2 > WFRange2UD.Maximum Then
                 r2 = WFRange2UD.Maximum
             End If
@@ -544,8 +544,8 @@ Public Class WaveSelDialog
         Dim r1 As Integer, r2 As Integer
         r1 = WFRange1UD.Value : r2 = WFRange2UD.Value
         ''小さすぎるレンジの防止
-        If r2 - r1 < MARGINX Then
-            r1 = r2 - MARGINX
+        If r2 - r1 < 10 Then
+            r1 = r2 - 10
             If r1 < WFRange1UD.Minimum Then
                 r1 = WFRange1UD.Minimum
             End If
@@ -618,7 +618,7 @@ Public Class WaveSelDialog
             text = LineInput(filenum)
             .Get_Items(text, Items)
             ' These assignments fire the range ValueChanged handlers, which keep a span of at
-            ' least MARGINX and cap WFCyclesUD.
+            ' least 10 and cap WFCyclesUD.
             WFRange1UD.Value = Items(1) : WFRange2UD.Value = Items(2)
 
             text = LineInput(filenum)
@@ -813,12 +813,12 @@ L0:
         Pscale = Arb_Editor_Main.pscale.Clone()
         dwl.SetPlotScale(Pscale)
         With wl
-            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, dwl, MARGINX, MARGINX, True) ''波形表示画面のグリッドの表示
+            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, dwl, 10, MARGINX, True) ''波形表示画面のグリッドの表示
             .PlotWave(Arb_Editor_Main.pench(0), Wavef, range1, range2, 1)
             If Pscale(1).x <= 10000 Then
-                .PlotXYAxisScale(XAxisScalePB, MARGINX, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 10, YAxisScalePB, 10) ''スケールの表示
             Else
-                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, 10) ''スケールの表示
             End If
         End With
         wl = Nothing
@@ -851,8 +851,8 @@ L0:
             End If
 
 
-            ' A span under MARGINX falls back to the full memory range.
-            If r2 - r1 < MARGINX Then
+            ' A span under 10 falls back to the full memory range.
+            If r2 - r1 < 10 Then
                 r1 = 0
                 r2 = Me.maxmemorysize - 1
             End If
@@ -975,7 +975,7 @@ L0:
         Loop
         With dwl
             ''波形グリッドの表示（背景黒色）
-            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, Wp, MARGINX, MARGINX, True)
+            .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, Wp, 10, MARGINX, True)
             Pscale(0).x = 0 : Pscale(1).x = dispdl
             ''最大・最小値の計算
             Dim ymin As Double, ymax As Double
@@ -995,9 +995,9 @@ L0:
             .SetPlotScale(Pscale)
             .PlotWave(Arb_Editor_Main.pench(0), Wavef, range1, range2, 1)
             If Pscale(1).x <= 10000 Then
-                .PlotXYAxisScale(XAxisScalePB, MARGINX, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 10, YAxisScalePB, 10) ''スケールの表示
             Else
-                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, MARGINX) ''スケールの表示
+                .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, 10) ''スケールの表示
             End If
         End With
 
