@@ -11,7 +11,7 @@ Partial Public Class Arb_Editor_Main
     ''' The upper bound is 15000000, so the array holds 15,000,001 Singles, about 60 MB, allocated
     ''' whenever the form is constructed.
     ''' </summary>
-    Public timestamp(15000000) As Single
+    Public timestamp(DATA_MAX) As Single
     Public dwl As New DispWaveLib()
     Public dwl2 As New DispWaveLib()
     Public pengrid As New System.Drawing.Pen(System.Drawing.Color.White, 1.0F)
@@ -30,7 +30,7 @@ Partial Public Class Arb_Editor_Main
     ''' <summary>
     ''' The upper bound is 8388608 (2^23), so the array holds 8,388,609 Singles, about 32 MB.
     ''' </summary>
-    Public Wavef(8388608) As Single
+    Public Wavef(XSCALEMAX8M) As Single
     Public pscale(1) As PointD
     ''' <summary>
     ''' Three entries, indexed 0 to 2.

@@ -44,7 +44,7 @@ Partial Public Class Arb_Editor_Main
         If OpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
             ' Without Preserve this discards the previous waveform and makes room for up to
             ' 16,000,001 samples, which is the most CsvFileRead will store.
-            ReDim Wavef(0 To 16000000)
+            ReDim Wavef(0 To XSCALEMAX16M)
             ' Reset bad or out-of-range entries to defaults before the CInt and Val calls below
             ' use them.
             If IsNumeric(SkipLines.Text) = False Then

@@ -262,7 +262,7 @@ Err0:
     End Sub
 
     Private Sub PastePartWave_Click(sender As System.Object, e As System.EventArgs) Handles PastePartWave.Click
-        Dim Wavebuf(16000000) As Single
+        Dim Wavebuf(XSCALEMAX16M) As Single
         Dim X0 As Integer, x1 As Integer, y0 As Integer, a As Double, b As Double, i As Integer
         Dim PasteR(1) As Integer, CoppyR(1) As Integer
 

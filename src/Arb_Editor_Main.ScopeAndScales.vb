@@ -96,8 +96,8 @@ Partial Public Class Arb_Editor_Main
         Dim asterl As Integer
         Dim sharpp As Integer
         Dim datasp As Integer
-        ReDim Wave.Wf(15000000)
-        ReDim Wave.Wi(15000000)
+        ReDim Wave.Wf(DATA_MAX)
+        ReDim Wave.Wi(DATA_MAX)
         ReDim Wave.Wfs(1)
         ReDim Wave.Wis(1)
 
@@ -217,10 +217,10 @@ Partial Public Class Arb_Editor_Main
             DSO.DeltaX = 1 / vmsara
             DSO.vdiv(ch) = Val(GetQResp42(ds52, AQNAM + ":VDIV?"))
             DSO.voffset(ch) = Val(GetQResp42(ds52, AQNAM + ":OFST?"))
-            Dim d52Wave(15000000) As Byte
+            Dim d52Wave(DATA_MAX) As Byte
             Dim d52Wavei(15000000) As Integer
             Dim rlen As Long
-            rlen = 15000000
+            rlen = DATA_MAX
             Call Get_DS52_Wave(AQNAM, rlen, d52Wave)
             rlen = Get_Real_Wave_Length(d52Wave, sharpp, asterl, datasp)
             DSO.WaveLength = rlen

@@ -349,7 +349,7 @@ SaveResumeParamError:
         Dim holdstr, dlch, strL, dlmem As String
 
         'Wave setting
-        ReDim Wavef(16000000)
+        ReDim Wavef(XSCALEMAX16M)
         With dwl
             .GenerateWave("SINE", 0, DataPoint, 10, Wavef, DLAmpleValue / 2, 0, 0, 0, 0, 0, 0)
         End With

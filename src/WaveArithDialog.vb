@@ -14,7 +14,7 @@ Public Class WaveArithDialog
     ''' <summary>
     ''' Each array holds indices 0 to 8388608, matching the SamplePointsUD maximum.
     ''' </summary>
-    Public Wavef(8388608) As Single, Wavef2(8388608) As Single, Wavef3(8388608) As Single
+    Public Wavef(XSCALEMAX8M) As Single, Wavef2(XSCALEMAX8M) As Single, Wavef3(XSCALEMAX8M) As Single
     Private maxmemorysize As Integer
     Private pscale(1) As PointD
     Private range1 As Integer, range2 As Integer, ample As Double, offset As Double
@@ -393,10 +393,8 @@ ErrHandle:
     ''' Returns -40 for zero or negative input instead of failing in Math.Log.
     ''' </summary>
     Private Function log10(ByVal X As Double) As Double
-        Dim ln10 As Double
-        ln10 = 2.302585093
         If X > 0 Then
-            Return Math.Log(X) / ln10
+            Return Math.Log(X) / Arb_Editor_Main.Clog10
         Else
             Return -40.0#
         End If

@@ -8,7 +8,7 @@ Public Class WaveSelDialog
     Public Wp As DispWaveLib         ''波形表示ライブラリ(Wpが問題)
     Public pengrid As New Pen(Color.White, 1)    ''波形描画ペン
     Public pench As Pen() = {New Pen(Color.Yellow, 1), New Pen(Color.Magenta, 1), New Pen(Color.Cyan, 1), New Pen(Color.Green, 1)}
-    Public Wavef(8388608) As Single ''波形配列（HEADER)  
+    Public Wavef(XSCALEMAX8M) As Single ''波形配列（HEADER)  
     Dim Pscale(1) As PointD
     Dim PlotRange_Backup(1) As Point
     Dim PlotScale_Backup(1) As PointD
