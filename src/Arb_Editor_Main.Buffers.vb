@@ -61,9 +61,9 @@ Partial Public Class Arb_Editor_Main
 
     Protected Overrides Sub Dispose(ByVal Disposing As Boolean)
         If Disposing Then
-            ' d is set only when Disposing is True, never on the finalizer path.
-            If Not d Then
-                d = True
+            ' disposedValue is set only when Disposing is True, never on the finalizer path.
+            If Not disposedValue Then
+                disposedValue = True
             End If
             If components IsNot Nothing Then
                 components.Dispose()

@@ -10,7 +10,7 @@ Imports SG42_Arb_Editor_S.WaveCalcLib
 Partial Public Class Arb_Editor_Main
     Inherits System.Windows.Forms.Form
 
-    Dim d As Boolean
+    Dim disposedValue As Boolean
 
     Public Structure FunctionSetup
         Public range1 As Integer
@@ -267,7 +267,7 @@ ReadError:
 
     End Sub
 
-    Private Sub NumericUpDown1_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ArbNoUpDown.ValueChanged
+    Private Sub ArbNoUpDown_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ArbNoUpDown.ValueChanged
 
     End Sub
 
@@ -289,7 +289,7 @@ ReadError:
 
     End Sub
 
-    Private Sub SigDgRadio_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SG4204Radio.CheckedChanged
+    Private Sub SG4204Radio_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SG4204Radio.CheckedChanged
 
     End Sub
 

@@ -652,12 +652,12 @@ Err0:   'エラーの時の処理
 
     End Sub
 
-    Function GetQResp42(ByVal sg43 As Ivi.Visa.Interop.IMessage, ByVal command As String) As String
+    Function GetQResp42(ByVal session As Ivi.Visa.Interop.IMessage, ByVal command As String) As String
         Dim resp As String
         resp = Space(256)
-        sg43.WriteString(command & vbLf)
+        session.WriteString(command & vbLf)
 
-        resp = sg43.ReadString(256)
+        resp = session.ReadString(256)
         Return (GPTrim(resp))
 
     End Function
@@ -719,12 +719,12 @@ Err0:   'エラーの時の処理
 
     End Sub
 
-    Private Sub SG4222Radio_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles SG4208Radio.CheckedChanged
+    Private Sub SG4208Radio_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles SG4208Radio.CheckedChanged
         MakeVisaResource()
         MemoryopCheck_CheckedChanged(sender, e)
     End Sub
 
-    Private Sub SG4262Radio_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles SG4212Radio.CheckedChanged
+    Private Sub SG4212Radio_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles SG4212Radio.CheckedChanged
         MakeVisaResource()
         MemoryopCheck_CheckedChanged(sender, e)
     End Sub

@@ -299,7 +299,7 @@ paramerror:
 
     Private Function get_SaraV(sara As String) As Double
         Dim retval As Double
-        Dim Kmantissa As Double = 1.0#
+        Dim multiplier As Double = 1.0#
         Dim saraKM As String
         Dim saralen As Integer
         Dim saraval As String
@@ -311,16 +311,16 @@ paramerror:
         saraval = Strings.Left(sara, saralen - 3)
         retval = Val(saraval)
         If Strings.Left(saraKM, 1) = "G" Then
-            Kmantissa = 1000000000.0#
+            multiplier = 1000000000.0#
         ElseIf Strings.Left(saraKM, 1) = "M" Then
-            Kmantissa = 1000000.0#
+            multiplier = 1000000.0#
         ElseIf Strings.Left(saraKM, 1) = "K" Then
-            Kmantissa = 1000.0#
+            multiplier = 1000.0#
         Else
-            Kmantissa = 1.0#
+            multiplier = 1.0#
             saraval = Strings.Left(sara, saralen - 2)
         End If
-        retval = Val(saraval) * Kmantissa
+        retval = Val(saraval) * multiplier
         get_SaraV = retval
     End Function
 

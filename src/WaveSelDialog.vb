@@ -980,11 +980,11 @@ L0:
             ''最大・最小値の計算
             Dim ymin As Double, ymax As Double
             Arb_Editor_Main.Get_Wave_MaxMin(Wavef, 0, dispdl - 1, ymax, ymin)
-            Dim Wampf0 As Double, Wampf1 As Double
-            Wampf0 = WFAmplitude.Text : Wampf1 = WFOffset.Text
+            Dim ample As Double, offset As Double
+            ample = WFAmplitude.Text : offset = WFOffset.Text
             If Abs(ymax - ymin) < 0.000001 Then
-                Pscale(0).y = -Wampf0 / 2 * 1.2 + Wampf1
-                Pscale(1).y = Wampf0 / 2 * 1.2 + Wampf1
+                Pscale(0).y = -ample / 2 * 1.2 + offset
+                Pscale(1).y = ample / 2 * 1.2 + offset
             Else
                 If ymin < 0 Then ymin = ymin * 1.2 Else ymin = ymin * 0.8
                 Pscale(0).y = ymin
