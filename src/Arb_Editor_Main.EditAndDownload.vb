@@ -654,7 +654,6 @@ Err0:   'エラーの時の処理
 
     Function GetQResp42(ByVal session As Ivi.Visa.Interop.IMessage, ByVal command As String) As String
         Dim resp As String
-        resp = Space(256)
         session.WriteString(command & vbLf)
 
         resp = session.ReadString(256)

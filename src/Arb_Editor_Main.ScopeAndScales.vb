@@ -128,8 +128,7 @@ Partial Public Class Arb_Editor_Main
             End If
         End If
         If iftype = 2 Then
-            Dim Res As Integer
-            Res = MsgBox("非該当です。", vbOKOnly, "確認")
+            MsgBox("非該当です。", vbOKOnly, "確認")
             Disp_StatusBar("波形転送中止.", "", "ｵｼﾛ波形")
             Exit Sub
         ElseIf iftype < 2 Then
@@ -197,8 +196,7 @@ Partial Public Class Arb_Editor_Main
             IdnQuery.Text = DSO.idn
 
             ds52.WriteString("MENU OFF" + ControlChars.Lf)
-            Dim AcqConfig As String
-            AcqConfig = GetQResp42(ds52, "INR?")
+            GetQResp42(ds52, "INR?")
             ' Only the last character of the channel name is used. "CH2" gives ch = 1 and the
             ' prefix "C2".
             ch = Integer.Parse(Strings.Right(AIChCombo.Text, 1)) - 1
@@ -218,14 +216,12 @@ Partial Public Class Arb_Editor_Main
             DSO.vdiv(ch) = Val(GetQResp42(ds52, AQNAM + ":VDIV?"))
             DSO.voffset(ch) = Val(GetQResp42(ds52, AQNAM + ":OFST?"))
             Dim d52Wave(DATA_MAX) As Byte
-            Dim d52Wavei(15000000) As Integer
             Dim rlen As Long
             rlen = DATA_MAX
             Call Get_DS52_Wave(AQNAM, rlen, d52Wave)
             rlen = Get_Real_Wave_Length(d52Wave, sharpp, asterl, datasp)
             DSO.WaveLength = rlen
-            Dim wret As Integer
-            wret = DS52ByteToScaleWave(datasp, rlen, DSO.vdiv(ch), DSO.voffset(ch), d52Wave, Wave.Wi, Wave.Wf)
+            DS52ByteToScaleWave(datasp, rlen, DSO.vdiv(ch), DSO.voffset(ch), d52Wave, Wave.Wi, Wave.Wf)
 
             Disp_StatusBar("オシロ波形転送完了.", DSO.WaveLength, "ｵｼﾛ波形")
             DaqEnd = True
@@ -349,8 +345,6 @@ paramerror:
         ' bytes.
         wl = 20971520
         ds52.WriteString(ch + ":WF? DAT2")
-        Dim xidnq As String
-        xidnq = Space$(256)
         ReDim sdata(wl + 2)
         sdata = ds52.Read(wl + 2)
     End Sub
@@ -721,7 +715,7 @@ optype_err52:
 
                     End If
                     dwl.DispGridforArbEdit(pengrid, Color.Navy, DispWavePic, dwl, 20, MARGINX, True)
-                    dwl.PlotWave(pench(0), Wavef, 0, CInt(w - 1), 1)
+                    dwl.PlotWave(pench(0), Wavef, 0, w - 1, 1)
                 Else
                     MouseDownp(0) = ix - linef
                     MouseDownp(1) = iy - (DispWavePic.Top + WaveFrame.Top + 1)
@@ -752,7 +746,7 @@ optype_err52:
 
                     End If
                     dwl.DispGridforArbEdit(pengrid, Color.Navy, DispWavePic, dwl, 20, MARGINX, True)
-                    dwl.PlotWave(pench(0), Wavef, 0, CInt(w - 1), 1)
+                    dwl.PlotWave(pench(0), Wavef, 0, w - 1, 1)
                     ' This point becomes the start of the next segment.
                     MouseUpp(0) = MouseDownp(0)
                     MouseUpp(1) = MouseDownp(1)

@@ -108,7 +108,6 @@ Public Class WaveArithDialog
             range2 = WFRange2UD.Value
             ample = Val(WFAmplitude.Text)
             offset = Val(WFOffset.Text)
-            Dim marg_y As Boolean = False
             dispdl = range2 + 1
             pscale(0).x = 0.0#
             pscale(1).x = dispdl
@@ -228,7 +227,6 @@ ErrHandle:
         End If
 
         With dwl
-            Dim marg_y As Boolean = False
             dispdl = rg2 + 1
             pscale(0).x = 0.0#
             pscale(1).x = dispdl
@@ -286,7 +284,6 @@ ErrHandle:
                 .DLPoints.Text = dataplen
             End With
 
-            marg_y = False
             dispdl = dataplen
             pscale(0).x = 0.0#
             pscale(1).x = dispdl
@@ -435,25 +432,21 @@ ErrHandle:
     End Sub
 
     Private Sub Redisplay_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Redisplay.Click
-        Dim dwl As DispWaveLib
-
         On Error GoTo ERR101
         With Arb_Editor_Main
             ' Takes the editor's scale and resets the range to cover all displayed points.
             pscale = .pscale
             range2 = .DispPoints - 1
             range1 = 0
-            WFAmplitude.Text = Math.Abs(CDbl(pscale(1).y) - CDbl(pscale(0).y)) / 2.0#
+            WFAmplitude.Text = Math.Abs(pscale(1).y - pscale(0).y) / 2.0#
             ' An empty offset reads as 0 through Val in Disp_SourceWave.
             WFOffset.Text = ""
 
-            dwl = Me.dwl
             ReDim Wavef(maxmemorysize)
 
             WFRange1UD.Value = range1
             WFRange2UD.Value = range2
 
-            Dim marg_y As Boolean = False
             dispdl = range2 + 1
             dwl.CoppyArray(Arb_Editor_Main.Wavef, 0, Wavef, 0, maxmemorysize)
 

@@ -34,18 +34,16 @@ Public Class WaveSelDialog
     ''' LoadResumeParam can then set values within those limits.
     ''' </summary>
     Private Sub WaveSelDialog_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim FA As Arb_Editor_Main = Arb_Editor_Main
-        FA.MemoryopCheck_CheckedChanged(sender, e)
-        Me.maxmemorysize = FA.MaxMemorySize
+        Arb_Editor_Main.MemoryopCheck_CheckedChanged(sender, e)
+        Me.maxmemorysize = Arb_Editor_Main.MaxMemorySize
         WFRange1UD.Minimum = 0
         WFRange1UD.Value = 0
         WFRange2UD.Maximum = Me.maxmemorysize - 1
         WFRange2UD.Value = Me.maxmemorysize - 1
-        Me.LoadResumeParam(FA.ProgLoadPath & "\WaveSel_resume.txt")
+        Me.LoadResumeParam(Arb_Editor_Main.ProgLoadPath & "\WaveSel_resume.txt")
         ''レジューム波形データの読み出し
-        Call RecallPSData(FA.ProgLoadPath & "\PSData_resume.txt", DataGridView1)
+        Call RecallPSData(Arb_Editor_Main.ProgLoadPath & "\PSData_resume.txt", DataGridView1)
 
-        FA = Nothing
         ' Runs after the resume data so SamplePoints follows the restored sample-count controls.
         ' The visibility call below replaces any visibility read from the resume file.
         Call SamplePointType_CheckedChanged(sender, e)
@@ -56,11 +54,9 @@ Public Class WaveSelDialog
     End Sub
 
     Private Sub WaveSelDialog_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
-        Dim FA As Arb_Editor_Main = Arb_Editor_Main
-        Me.SaveResumeParam(FA.ProgLoadPath & "\WaveSel_resume.txt")
+        Me.SaveResumeParam(Arb_Editor_Main.ProgLoadPath & "\WaveSel_resume.txt")
         ''レジューム波形点列データの保存
-        Call SavePSData(FA.ProgLoadPath & "\PSData_resume.txt", DataGridView1)
-        FA = Nothing
+        Call SavePSData(Arb_Editor_Main.ProgLoadPath & "\PSData_resume.txt", DataGridView1)
     End Sub
 
 
@@ -159,7 +155,6 @@ Public Class WaveSelDialog
 
         ' WaveArithDialog receives its own copy of the new waveform; ArithWaveSelD hands it on at OK.
         If Not TypeOf Me Is ArithWaveSelD Then Call dwl.CoppyArray(Wavef, 0, WaveArithDialog.Wavef, 0, Me.maxmemorysize)
-        dwl = dwl
         Wave_Enable = True
 
     End Sub
@@ -221,30 +216,27 @@ Public Class WaveSelDialog
     ''' </summary>
     Protected Overridable Sub HandOn()
         Dim maxamp As Double, minampl As Double
-        Dim FA As Arb_Editor_Main
-        FA = Arb_Editor_Main
-        FA.Wavef = New Single(Me.maxmemorysize) {}
-        dwl.CoppyArray(Me.Wavef, 0, FA.Wavef, 0, Me.maxmemorysize)    ''表示データの更新
+        Arb_Editor_Main.Wavef = New Single(Me.maxmemorysize) {}
+        dwl.CoppyArray(Me.Wavef, 0, Arb_Editor_Main.Wavef, 0, Me.maxmemorysize)    ''表示データの更新
         dwl.SetPlotScale(Pscale)
-        FA.Disp_Edit_Wave(Pscale, Me.WFRange1UD.Value, Me.WFRange2UD.Value)
-        FA.DispWaveSource = "INT"
-        FA.DLPoints.Text = Me.WFRange2UD.Value + 1
+        Arb_Editor_Main.Disp_Edit_Wave(Pscale, Me.WFRange1UD.Value, Me.WFRange2UD.Value)
+        Arb_Editor_Main.DispWaveSource = "INT"
+        Arb_Editor_Main.DLPoints.Text = Me.WFRange2UD.Value + 1
 
         ''データ点数の更新
-        FA.DispPoints = FA.DLPoints.Text
-        FA.pscale = Me.Pscale
-        FA.InterpoEnableCheck.Checked = False : FA.CursorDispCheck.Checked = False ''補間データON解除
+        Arb_Editor_Main.DispPoints = Arb_Editor_Main.DLPoints.Text
+        Arb_Editor_Main.pscale = Me.Pscale
+        Arb_Editor_Main.InterpoEnableCheck.Checked = False : Arb_Editor_Main.CursorDispCheck.Checked = False ''補間データON解除
         ''最大・最小振幅
-        FA.Get_Wave_MaxMin(Wavef, 0, Me.WFRange2UD.Value, maxamp, minampl)
+        Arb_Editor_Main.Get_Wave_MaxMin(Wavef, 0, Me.WFRange2UD.Value, maxamp, minampl)
         ' The larger absolute extreme becomes the full scale. With max 0.3 and min -0.45,
         ' YFullScale is 0.45 and DLAmple shows 0.9.
         If Abs(maxamp) < Abs(minampl) Then maxamp = minampl
         maxamp = Abs(maxamp)
-        FA.YFullScale = maxamp
-        FA.DLAmple.Text = Round(maxamp * 2, 3, MidpointRounding.AwayFromZero) : FA.DLOffset.Text = 0
-        FA.Disp_StatusBar("選択波形を表示しました.", FA.DLPoints.Text, "")
-        FA.DLAmpleUpdateFlag = False     ''DLAmpleの更新をFalseにする
-        FA = Nothing
+        Arb_Editor_Main.YFullScale = maxamp
+        Arb_Editor_Main.DLAmple.Text = Round(maxamp * 2, 3, MidpointRounding.AwayFromZero) : Arb_Editor_Main.DLOffset.Text = 0
+        Arb_Editor_Main.Disp_StatusBar("選択波形を表示しました.", Arb_Editor_Main.DLPoints.Text, "")
+        Arb_Editor_Main.DLAmpleUpdateFlag = False     ''DLAmpleの更新をFalseにする
     End Sub
 
     Private Sub Cancel_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cancel_Button.Click
@@ -255,8 +247,7 @@ Public Class WaveSelDialog
     End Sub
 
     Private Sub AllRangeCheck_CheckedChanged(sender As Object, e As EventArgs) Handles AllRangeCheck.CheckedChanged
-        Dim FA As Arb_Editor_Main = Arb_Editor_Main
-        FA.MemoryopCheck_CheckedChanged(sender, e)
+        Arb_Editor_Main.MemoryopCheck_CheckedChanged(sender, e)
     End Sub
 
     ''' <summary>
@@ -793,9 +784,7 @@ L0:
     ''' </summary>
     Private Sub Redisplay_Click(sender As Object, e As EventArgs) Handles Redisplay.Click
         ''演算対象の選択
-        Dim wl As DispWaveLib
         On Error GoTo L0
-        wl = dwl
         ReDim Wavef(Me.maxmemorysize)
         range2 = Arb_Editor_Main.DispPoints - 1
         range1 = 0
@@ -812,7 +801,7 @@ L0:
         ' A copy of the main form's scale, so what this window does leaves the editor's scale.
         Pscale = Arb_Editor_Main.pscale.Clone()
         dwl.SetPlotScale(Pscale)
-        With wl
+        With dwl
             .DispGridforArbEdit(Arb_Editor_Main.pengrid, Color.Navy, DispWavePic, dwl, 10, MARGINX, True) ''波形表示画面のグリッドの表示
             .PlotWave(Arb_Editor_Main.pench(0), Wavef, range1, range2, 1)
             If Pscale(1).x <= 10000 Then
@@ -821,7 +810,6 @@ L0:
                 .PlotXYAxisScale(XAxisScalePB, 5, YAxisScalePB, 10) ''スケールの表示
             End If
         End With
-        wl = Nothing
         ' The backup is taken after the copy, so Undo returns to this waveform.
         dwl.FileBinWrite(Arb_Editor_Main.ProgLoadPath & WAVE_BUFFER_FILE, Wavef, Me.maxmemorysize) ''バックアップファイル
         PlotScale_Backup = Pscale.Clone() : Backup_dispdl = range2
