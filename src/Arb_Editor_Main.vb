@@ -3,14 +3,7 @@ Partial Public Class Arb_Editor_Main
 
     Private components As System.ComponentModel.IContainer
 
-    ''' <summary>
-    ''' Declared without WithEvents, so no Handles clause can name it.
-    ''' </summary>
     Public ToolTip1 As System.Windows.Forms.ToolTip
-    ''' <summary>
-    ''' WithEvents is what lets Handles clauses attach handlers to these controls. Redeclaring one
-    ''' without it detaches every handler that names it.
-    ''' </summary>
     Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
     Friend WithEvents ToolStripStatusLabel1 As System.Windows.Forms.ToolStripStatusLabel
     Friend WithEvents ToolStripStatusLabel2 As System.Windows.Forms.ToolStripStatusLabel
@@ -70,14 +63,7 @@ Partial Public Class Arb_Editor_Main
 
     Public Const XSCALEMIN As Integer = 0
     Public Const XSCALEMAX2M As Integer = 2000000
-    ''' <summary>
-    ''' 8388608 is 2^23, a binary size. The 2M and 16M limits are decimal millions.
-    ''' </summary>
     Public Const XSCALEMAX8M As Integer = 8388608
-    ''' <summary>
-    ''' Integer is 32-bit, so every scale limit here, up to 16,000,000, fits well below its
-    ''' 2,147,483,647 maximum.
-    ''' </summary>
     Public Const XSCALEMAX As Integer = 16384
     ''' <summary>
     ''' Larger than DATA_MAX, so a scale this wide can span more points than that limit allows.
@@ -94,9 +80,6 @@ Partial Public Class Arb_Editor_Main
     ''' No trailing backslash here, so any file name appended to it must bring its own separator.
     ''' </summary>
     Public Const DATAFOLDER As String = "C:\ProgramData"
-    ''' <summary>
-    ''' A Single array of this many elements takes 15,000,000 × 4 = 60,000,000 bytes.
-    ''' </summary>
     Public Const DATA_MAX As Integer = 15000000
     ''' <summary>
     ''' 2.302585093 is ln 10 to nine places, so Math.Log(x) / Clog10 gives log10(x). For example, ln
@@ -110,9 +93,6 @@ Partial Public Class Arb_Editor_Main
     Public ProgLoadPath As String
     Public iftype As Integer
 
-    ''' <summary>
-    ''' Long is 64-bit in VB.NET, unlike the 32-bit Integer fields around it.
-    ''' </summary>
     Public DeviceNo As Long
     Public DaqEnd As Boolean
     Public IFConnected As Boolean
